@@ -1,5 +1,5 @@
 #Region "Imports"
-Imports Cylaza.Sysatro.CAS.Domain
+Imports Cylaza.Mediware.CAS.Domain
 Imports System.Web.UI
 Imports System.IO
 Imports System.Configuration
@@ -64,7 +64,7 @@ Partial Class NS_DischargeRequest : Inherits System.Web.UI.Page
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim objGen As New GenFunction()
-        Dim objIns As New Cylaza.Sysatro.CAS.Domain.InsuranceBLL
+        Dim objIns As New Cylaza.Mediware.CAS.Domain.InsuranceBLL
         ' The session check runs first, on every request, before any page data is loaded.
         objGen.CheckSession()
         ShowMessage("", True)
@@ -100,6 +100,7 @@ Partial Class NS_DischargeRequest : Inherits System.Web.UI.Page
             btnCancel.Visible = False
 
         End If
+        sAllowedTypes = Me.ViewState("sFileTypes")
         ' Paging setup and focus run on every request, postbacks included.
         SetPager()
         op_Status.Focus()
