@@ -23,6 +23,8 @@ ln -sf ../stubs/Login.aspx src/Login.aspx
 # PostgreSQL: the database is made from the SQL files when it is new.
 service postgresql start >/dev/null
 until su postgres -c "pg_isready -q -h 127.0.0.1"; do sleep 1; done
+# The tests run against a new database.
+[ "$1" = test ] && su postgres -c "psql -q -c 'DROP DATABASE IF EXISTS procreq'"
 if [ -z "$(su postgres -c "psql -tAc \"SELECT 1 FROM pg_database WHERE datname = 'procreq'\"")" ]; then
     su postgres -c "psql -q -c \"CREATE ROLE procreq LOGIN PASSWORD 'procreq'\" -c \"CREATE DATABASE procreq OWNER procreq\""
     PGPASSWORD=procreq psql -q -h 127.0.0.1 -U procreq -d procreq -v ON_ERROR_STOP=1 -f src/App_Data/schema.sql -f src/App_Data/settings.sql
