@@ -16,7 +16,7 @@ stop() {
 
 if [ "$1" = stop ]; then stop; exit 0; fi
 
-mkdir -p "$RUN/ftp/PatientDocs" "$RUN/mail" src/Documents/Temp src/XML src/Log
+mkdir -p "$RUN/ftp/PatientDocs" src/Documents/Temp src/XML src/Log
 dotnet build src/App.vbproj -nologo -v q -clp:ErrorsOnly
 ln -sf ../stubs/Login.aspx src/Login.aspx
 

@@ -64,8 +64,8 @@ Namespace Cylaza.Mediware.CAS.Domain
         Public Function SaveQueryLog(ByVal slno As String, ByVal reqType As String, ByVal status As String, ByVal query As String, ByVal doctor As String,
                                      ByVal patientNo As String, ByVal askTo As String, ByVal claimItems As Object, ByVal patType As String,
                                      ByVal visitOrIpNo As String, ByVal moduleName As String, ByVal apprItems As Object) As Boolean
-            Dim claims() As String = CStr(claimItems).Split({"~"c}, StringSplitOptions.RemoveEmptyEntries)
-            Dim approvals() As String = CStr(apprItems).Split({"~"c}, StringSplitOptions.RemoveEmptyEntries)
+            Dim claims() As String = Convert.ToString(claimItems).Split({"~"c}, StringSplitOptions.RemoveEmptyEntries)
+            Dim approvals() As String = Convert.ToString(apprItems).Split({"~"c}, StringSplitOptions.RemoveEmptyEntries)
             Dim files As String = String.Join(",", claims.Concat(approvals))
             Dim iqcSlno As Object = db.ExecuteScalar("INSERT INTO query_log (ins_slno, iqc_reqtype, iqc_status, type, usc_code, query, filepath, iqc_queryaskto, iqc_module)" &
                 " VALUES (@p0::integer, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8) RETURNING iqc_slno",
