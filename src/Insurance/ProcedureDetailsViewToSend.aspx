@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" CodeFile="ProcedureDetailsViewToSend.aspx.vb" Inherits="NS_DischargeRequest" EnableEventValidation="false" %>
+<%@ Page Language="VB" AutoEventWireup="false" CodeBehind="ProcedureDetailsViewToSend.aspx.vb" Inherits="NS_DischargeRequest" EnableEventValidation="false" %>
 <%@ Import Namespace="System.Web.Script.Services" %>
 <html xmlns="http://www.w3.org/1999/xhtml">
 <head>
@@ -30,6 +30,7 @@
 
 </head>
 <body>
+    <script src="../Scripts/jquery.min.js" type="text/javascript"></script>
     <script src="../Scripts/DischargeRequest.js?v=1.0" type="text/javascript"></script>
     <script src="../Scripts/jquery-filestyle.min.js" type="text/javascript"></script>
     <script type="text/javascript">
@@ -447,8 +448,6 @@ function readURL(input) {
                             <input type="button" ID="btnreload" runat="server" style="display:none"/>
                             <input type="button" ID="btngrdreload" runat="server" style="display:none"/>
                             <input type="button" ID="btngrdreload_rmapp" runat="server" style="display:none"/>
-                        </span>
-                    </div>
                 <div class="bedshift_popup_rht">
                     <div class="bedshift_popup_txt1" id="divlbl_Discharge" runat="server" style="display: none">
                     </div>
