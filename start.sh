@@ -26,7 +26,10 @@ until su postgres -c "pg_isready -q -h 127.0.0.1"; do sleep 1; done
 # The tests run against a new database.
 [ "$1" = test ] && su postgres -c "psql -q -c 'DROP DATABASE IF EXISTS procreq'"
 if [ -z "$(su postgres -c "psql -tAc \"SELECT 1 FROM pg_database WHERE datname = 'procreq'\"")" ]; then
-    su postgres -c "psql -q -c \"CREATE ROLE procreq LOGIN PASSWORD 'procreq'\" -c \"CREATE DATABASE procreq OWNER procreq\""
+    su postgres -c "psql -q" <<'SQL'
+DO $$ BEGIN IF NOT EXISTS (SELECT FROM pg_roles WHERE rolname = 'procreq') THEN CREATE ROLE procreq LOGIN PASSWORD 'procreq'; END IF; END $$;
+CREATE DATABASE procreq OWNER procreq;
+SQL
     PGPASSWORD=procreq psql -q -h 127.0.0.1 -U procreq -d procreq -v ON_ERROR_STOP=1 -f src/App_Data/schema.sql -f src/App_Data/settings.sql
 fi
 

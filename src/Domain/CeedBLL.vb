@@ -14,15 +14,10 @@ Namespace Cylaza.Mediware.CAS.Domain
                                    " WHERE pt_no = @p0 AND vsc_slno = @p1 ORDER BY cld_edtdate, cld_slno", ptno, visitNo)
         End Function
 
-        ''' <summary>Adds a message to the visit's e-authorization log, by the signed-in user if any.</summary>
+        ''' <summary>Adds a message to the visit's e-authorization log, by the signed-in user.</summary>
         Public Sub SaveCEEDLog(ByVal dto As OpConsultDto, ByVal message As String)
-            Dim userCode As Object = Nothing
-            If HttpContext.Current IsNot Nothing AndAlso HttpContext.Current.Session IsNot Nothing Then
-                userCode = HttpContext.Current.Session("UserCode")
-            End If
-            Dim db As New ClassDbFunctions
-            db.Execute("INSERT INTO ceed_log (pt_no, do_code, vsc_slno, usc_code, clc_msg) VALUES (@p0, @p1, @p2, @p3, @p4)",
-                       dto.PatientNo, dto.DoctorCode, dto.VisitSlNo, If(userCode Is Nothing, Nothing, userCode.ToString()), message)
+            Call New ClassDbFunctions().Execute("INSERT INTO ceed_log (pt_no, do_code, vsc_slno, usc_code, clc_msg) VALUES (@p0, @p1, @p2, @p3, @p4)",
+                                                dto.PatientNo, dto.DoctorCode, dto.VisitSlNo, HttpContext.Current.Session("UserCode"), message)
         End Sub
 
         ''' <summary>
