@@ -8,11 +8,12 @@ ROOT=$PWD
 RUN=$ROOT/.run
 PY=/usr/bin/python3
 
-stop() {
+# The host and the stand-ins; stop also stops PostgreSQL.
+stop_services() {
     [ -f "$RUN/nginx.pid" ] && nginx -c "$RUN/nginx.conf" -s stop 2>/dev/null || true
     for pid in "$RUN"/*.pids; do [ -f "$pid" ] && kill $(cat "$pid") 2>/dev/null; rm -f "$pid"; done
-    service postgresql stop >/dev/null 2>&1 || true
 }
+stop() { stop_services; service postgresql stop >/dev/null 2>&1 || true; }
 
 if [ "$1" = stop ]; then stop; exit 0; fi
 
@@ -33,9 +34,7 @@ SQL
     PGPASSWORD=procreq psql -q -h 127.0.0.1 -U procreq -d procreq -v ON_ERROR_STOP=1 -f src/App_Data/schema.sql -f src/App_Data/settings.sql
 fi
 
-stop_services() { for pid in "$RUN"/*.pids; do [ -f "$pid" ] && kill $(cat "$pid") 2>/dev/null; rm -f "$pid"; done; }
 stop_services
-[ -f "$RUN/nginx.pid" ] && nginx -c "$RUN/nginx.conf" -s stop 2>/dev/null || true
 # Stand-ins for the FTP and mail servers (mail is kept in the Maildir .run/mail).
 setsid $PY stubs/ftpserver.py "$RUN/ftp" >"$RUN/ftp.log" 2>&1 & echo $! >"$RUN/ftp.pids"
 setsid $PY -m aiosmtpd -n -l 127.0.0.1:2525 -c aiosmtpd.handlers.Mailbox "$RUN/mail" >"$RUN/smtp.log" 2>&1 & echo $! >"$RUN/smtp.pids"
