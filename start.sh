@@ -11,7 +11,7 @@ PY=/usr/bin/python3
 # The host and the stand-ins; stop also stops PostgreSQL.
 stop_services() {
     [ -f "$RUN/nginx.pid" ] && nginx -c "$RUN/nginx.conf" -s stop 2>/dev/null || true
-    for pid in "$RUN"/*.pids; do [ -f "$pid" ] && kill $(cat "$pid") 2>/dev/null; rm -f "$pid"; done
+    for pid in "$RUN"/*.pids; do [ -f "$pid" ] && kill $(cat "$pid") 2>/dev/null || true; rm -f "$pid"; done
 }
 stop() { stop_services; service postgresql stop >/dev/null 2>&1 || true; }
 

@@ -80,7 +80,7 @@ Namespace Cylaza.Mediware.CAS.Domain
         End Function
 
         ''' <summary>
-        ''' Records one procedure line as sent (status S) with the remarks, the user, the time, its
+        ''' Records one procedure line as sent (status S) with the remarks as typed (the page hands them with quotes doubled), the user, the time, its
         ''' attachment and the e-authorization id; the first line sent sets the request's status.
         ''' </summary>
         Public Function SendProcedureRequest(ByVal incSlno As String, ByVal remarks As String, ByVal userCode As Object, ByVal claimItems As Object,
@@ -91,7 +91,7 @@ Namespace Cylaza.Mediware.CAS.Domain
             End If
             Return db.Execute("UPDATE proc_request_line SET inc_status = 'S', inc_remarks = @p1, inc_usc_code = @p2, inc_sentdate = now()," &
                 " inc_filepath = COALESCE(NULLIF(@p3, ''), inc_filepath), inc_eauthid = NULLIF(@p4, '') WHERE inc_slno = @p0::integer",
-                incSlno, remarks, userCode, procFile, eAuthId) = 1
+                incSlno, remarks.Replace("''", "'"), userCode, procFile, eAuthId) = 1
         End Function
 
         ''' <summary>Whether e-authorization applies to the hospital, the insurer and the TPA.</summary>
