@@ -88,6 +88,7 @@ Partial Class NS_DischargeRequest
         Catch ex As Exception
             Dim objGenFun As New GenFunction
             objGenFun.AddToLogFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl, ex, "", "")
+            Return False
         End Try
         Return divId.ToString()
     End Function
@@ -150,6 +151,7 @@ Partial Class NS_DischargeRequest
                     hdn_patientno.Value = patno
                 End If
             Else
+                hdn_patientno.Value = dtInsuDetls.Rows(0)("PT_NO")
                 If Not IsDBNull(dtInsuDetls.Rows(0)("IP_NO")) Then
                     patno = dtInsuDetls.Rows(0)("IP_NO")
                     hdnIPNo.Value = dtInsuDetls.Rows(0)("IP_NO")
@@ -402,6 +404,7 @@ Partial Class NS_DischargeRequest
         Catch ex As Exception
             Dim objGenFun As New GenFunction
             objGenFun.AddToLogFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl, ex, "", "")
+            RunScript("ShowError('Error','Failed to load the request.');")
         End Try
     End Sub
 

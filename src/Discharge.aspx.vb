@@ -26,15 +26,15 @@ Partial Public Class NS_DischargeRequest
 
         Catch ex As Net.WebException
             Dim ftpresponse As Net.FtpWebResponse = ex.Response
-            ftpresponse.Close()
-            If ftpresponse.StatusCode = Net.FtpStatusCode.ActionNotTakenFileUnavailable Then
+            If ftpresponse IsNot Nothing Then ftpresponse.Close()
+            If ftpresponse IsNot Nothing AndAlso ftpresponse.StatusCode = Net.FtpStatusCode.ActionNotTakenFileUnavailable Then
                 If (InStr(ftpresponse.StatusDescription, "The system cannot find the path specified") > 0) Then
-                    If (FolderCreate1(patientfolder, userName, pass, ftpPath, patientfolder)) Then
+                    If (folder_name <> patientfolder AndAlso FolderCreate1(patientfolder, userName, pass, ftpPath, patientfolder)) Then
                         If (FolderCreate1(folder_name, userName, pass, ftpPath, patientfolder)) Then
                             Return True
                         End If
                     Else
-                        Return True
+                        Return False
                     End If
 
                 Else
@@ -42,9 +42,10 @@ Partial Public Class NS_DischargeRequest
                 End If
 
             End If
-            ftpresponse.Close()
+            If ftpresponse IsNot Nothing Then ftpresponse.Close()
             Dim clsComFuns As New GenFunction
             clsComFuns.AddToLogFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + "", ex, "", "")
+            Return False
         End Try
         Return True
 
@@ -70,12 +71,14 @@ Partial Public Class NS_DischargeRequest
             End Using
 
             ftpr.ContentLength = bytes.Length
-            Dim ftpStream As IO.Stream = ftpr.GetRequestStream
+            Using ftpStream As IO.Stream = ftpr.GetRequestStream
 
-            ftpStream.Write(bytes, 0, bytes.Length)
-            ftpStream.Close()
+                ftpStream.Write(bytes, 0, bytes.Length)
+                ftpStream.Close()
+            End Using
 
             Dim ftpResponse As Net.FtpWebResponse = ftpr.GetResponse()
+            ftpResponse.Close()
             Dim objfile As New IO.FileInfo(filename)
             If (objfile.Exists) Then
                 IO.File.Delete(filename)

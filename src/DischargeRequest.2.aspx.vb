@@ -115,9 +115,9 @@ Partial Class NS_DischargeRequest
                             strQryList = strQryList & "<div><i><strong> < " & HtmlText(IIf(IsDBNull(dt1.Rows(n).Item("USC_NAME")), "", dt1.Rows(n).Item("USC_NAME"))) & "&nbsp;Replied " & "</strong></i>"
                             ' D and N get the Doctor and Nurse badges. Any other value shows the
                             ' Insurance badge.
-                            If (dt1.Rows(n).Item("IQC_QUERYASKTO") = "D") Then
+                            If (dt1.Rows(n).Item("IQC_QUERYASKTO").ToString = "D") Then
                                 strQryList = strQryList + "<div class='RUserType' title='Doctor' style='background:red  !important'>D</div>"
-                            ElseIf (dt1.Rows(n).Item("IQC_QUERYASKTO") = "N") Then
+                            ElseIf (dt1.Rows(n).Item("IQC_QUERYASKTO").ToString = "N") Then
                                 strQryList = strQryList + "<div class='RUserType' title='Nurse' style='background:green !important'>N</div>"
                             Else
                                 strQryList = strQryList + "<div class='RUserType' title='Insurance' style='background:yellow;color:black; !important'>I</div>"
@@ -165,6 +165,7 @@ Partial Class NS_DischargeRequest
                             strQryList = strQryList + "<tr><td  class='HeadDt' colspan='1' align='center'><strong>External Query-"
                             strQryList = strQryList & IIf(IsDBNull(dt1.Rows(n).Item("QDATE")), "", dt1.Rows(n).Item("QDATE"))
                             strQryList = strQryList + "</strong><img src='../Img/print.png' alt='Print' title='Print Query Log' style='border: none;float:right;' id='btnPrint'></td></tr>"
+                            lastDate = IIf(IsDBNull(dt1.Rows(n).Item("QDATE")), "", dt1.Rows(n).Item("QDATE"))
                             ExtCount = 1
                         ElseIf (lastDate <> IIf(IsDBNull(dt1.Rows(n).Item("QDATE")), "", dt1.Rows(n).Item("QDATE"))) Then
                             strQryList = strQryList + "<tr><td  class='HeadDt' colspan='1' align='center'><strong>"
@@ -206,9 +207,9 @@ Partial Class NS_DischargeRequest
                             strQryList = strQryList & "<i><strong> < " & HtmlText(IIf(IsDBNull(dt1.Rows(n).Item("USC_NAME")), "", dt1.Rows(n).Item("USC_NAME"))) & "&nbsp;Replied " & "</strong></i>"
 
 
-                            If (dt1.Rows(n).Item("IQC_QUERYASKTO") = "D") Then
+                            If (dt1.Rows(n).Item("IQC_QUERYASKTO").ToString = "D") Then
                                 strQryList = strQryList + "<div class='RUserType' title='Doctor' style='background:red  !important'>D</div>"
-                            ElseIf (dt1.Rows(n).Item("IQC_QUERYASKTO") = "N") Then
+                            ElseIf (dt1.Rows(n).Item("IQC_QUERYASKTO").ToString = "N") Then
                                 strQryList = strQryList + "<div class='RUserType' title='Nurse' style='background:green !important'>N</div>"
                             Else
                                 strQryList = strQryList + "<div class='RUserType' title='Insurance' style='background:yellow;color:black; !important'>I</div>"

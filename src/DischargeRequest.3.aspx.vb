@@ -325,12 +325,13 @@ Partial Class NS_DischargeRequest
                         strerrormsg1 = strerrormsg1 & "</div>"
                     End If
 
-                    objInvestigation.UpdateAuthorizationID(objOpConsult_copy, False)
+                    If strerrormsg1 = "" Then objInvestigation.UpdateAuthorizationID(objOpConsult_copy, False)
                     RunScript("   $('input, select,  textarea, #btnPrint, #btnSave').removeAttr('disabled'); ", True)
 
                 Catch ex As Exception
                     obj.AddToLogFile("Method : " + Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
                     obj.RunScript(Me, "Blink();", True)
+                    Return False
                 End Try
 
 
@@ -408,7 +409,7 @@ Partial Class NS_DischargeRequest
                 result.Add("Flag", "Failure")
                 Return result
             End If
-            Nw_Serverfilename = ptno & filename
+            Nw_Serverfilename = ptno.Replace("/", "") & filename
 
             If Not (mstream Is Stream.Null) Or Not IsNothing(mstream) Then
                 'Ver 1.0.0 Start
@@ -439,7 +440,7 @@ Partial Class NS_DischargeRequest
                 patientFileFolder = patientFileFolder & "/"
             End If
 
-            nw_patDocumentLink = patientFileFolder & ptno.Trim & "/ProcedureRequestFiles/"
+            nw_patDocumentLink = patientFileFolder & Nw_FolderCreate(0).Trim & "/ProcedureRequestFiles/"
 
             If FolderCreate1(nw_patDocumentLink, hospitalSettingsDto.FtpUserName, hospitalSettingsDto.FtpPassword, hospitalSettingsDto.FtpImagePath, patientFileFolder & Nw_FolderCreate(0)) Then
             Else
@@ -447,11 +448,11 @@ Partial Class NS_DischargeRequest
             End If
             If uploadfile(byte1, hospitalSettingsDto.FtpImagePath & "/" & nw_patDocumentLink & Nw_Serverfilename, hospitalSettingsDto.FtpUserName, hospitalSettingsDto.FtpPassword, nw_ftp_path, nw_patDocumentLink, pth & Nw_Serverfilename) Then
 
-                result.Add("Flag", "Success")
+                result("Flag") = "Success"
                 result.Add("Filename", Nw_Serverfilename)
                 result.Add("Filepath", hospitalSettingsDto.WebImagePath & "/" & nw_patDocumentLink & Nw_Serverfilename)
             Else
-                result.Add("Flag", "Failure")
+                result("Flag") = "Failure"
                 result.Add("Filename", Nw_Serverfilename)
             End If
             If New System.IO.FileInfo(pth & Nw_Serverfilename).Exists Then

@@ -121,8 +121,7 @@ Partial Public Class NS_DischargeRequest
                             priflag = True
                         Next
                     End If
-                    ' One mail pass is made for each hospital record returned, using the mail
-                    ' object created before the loop.
+                    ' One mail pass is made for each hospital record returned.
                     For Each hospDto As HospitalDto In hospital
                         ' An empty server name falls back to Gmail's SMTP host.
                         If ((hospDto.mailserverip = "")) Then
@@ -130,7 +129,7 @@ Partial Public Class NS_DischargeRequest
                         End If
                         If (hospDto.flashmail = "") Then
                             hospDto.flashmail = "hospital.mailer@mail.example"
-                            hospDto.mailidpwd = "<SMTP_PASSWORD>"
+                            hospDto.mailidpwd = ConfigurationManager.AppSettings("FallbackMailPassword")
                             hospDto.sslenable = 1
                         End If
                         ' The priority label reads "priority/procedure". For example,
@@ -204,7 +203,7 @@ Partial Public Class NS_DischargeRequest
                         Dim divvv As String = renderBuilder.ToString()
                         mail.IsBodyHtml = True
                         mailcc.IsBodyHtml = True
-                        mailBody = Replace(mailBody, "[Head]", mail.Subject)
+                        mailBody = Replace(mailBody, "[Head]", "Procedure Requested Details")
                         mailBody = Replace(mailBody, "[INSURANCE]", hospDto.HospitalName)
                         ' The [INSURANCE] placeholders are filled from the hospital record.
                         ' Address2 and Address3 are joined with no separator, so "A1", "A2", "A3",
@@ -235,9 +234,9 @@ Partial Public Class NS_DischargeRequest
                                         If ds.Rows(q)("PHNO").ToString <> "" Then
                                             tpaaddress = tpaaddress & "<br/>" & ds.Rows(q)("PHNO").ToString
                                         End If
-                                        ' tpaemail is not reset between rows. A row with an empty
-                                        ' EMAILID is sent to the last non-empty address seen
-                                        ' before it.
+                                        ' tpaemail is reset for each row, so a row with an empty
+                                        ' EMAILID raises the alert below.
+                                        tpaemail = ""
                                         If ds.Rows(q)("EMAILID").ToString <> "" Then
                                             tpaemail = ds.Rows(q)("EMAILID").ToString
                                         End If
@@ -251,6 +250,10 @@ Partial Public Class NS_DischargeRequest
                                         If (ds.Rows(q)("EMAILREQ").ToString = "N") Then
                                             mail.Dispose()
                                         Else
+                                            ' Each send gets a new message, so no earlier row's
+                                            ' disposal, recipients or attachments carry over.
+                                            mail = New MailMessage
+                                            mail.IsBodyHtml = True
                                             mail.Subject = " Procedure Requested Details"
                                             mail.Body = mailBody
                                             mail.From = New MailAddress(hospDto.flashmail)
@@ -259,7 +262,7 @@ Partial Public Class NS_DischargeRequest
                                             ' rows register it only once per response.
                                             If tpaemail = "" Then
                                                 Dim popupScript As String = "<script type='text/javascript'>alert('Email id is not entered for the insurance');</script>"
-                                                ClientScript.RegisterStartupScript(Me.GetType(), "Email ID", popupScript, True)
+                                                ClientScript.RegisterStartupScript(Me.GetType(), "Email ID", popupScript, False)
                                                 mail.Dispose()
                                             Else
                                                 mail.[To].Add(tpaemail)
@@ -328,6 +331,8 @@ Partial Public Class NS_DischargeRequest
                                                 ' saved, so the user sees "Failed to send procedure
                                                 ' request" even though the requests went through.
                                                 smtp.Send(mail)
+                                                mail.Dispose()
+                                                smtp.Dispose()
                                             End If
                                         End If
                                     Else
@@ -351,6 +356,7 @@ Partial Public Class NS_DischargeRequest
                                             If ds.Rows(c)("PHNO").ToString <> "" Then
                                                 insaddress = insaddress & "<br/>" & ds.Rows(c)("PHNO").ToString
                                             End If
+                                            tpaemail = ""
                                             If ds.Rows(c)("EMAILID").ToString <> "" Then
                                                 tpaemail = ds.Rows(c)("EMAILID").ToString
                                             End If
@@ -358,13 +364,15 @@ Partial Public Class NS_DischargeRequest
                                             If (ds.Rows(c)("EMAILREQ").ToString = "N") Then
                                                 mail.Dispose()
                                             Else
+                                                mail = New MailMessage
+                                                mail.IsBodyHtml = True
                                                 mail.Subject = " Procedure Requested Details "
                                                 mail.Body = mailBody
                                                 mail.From = New MailAddress(hospDto.flashmail)
                                                 If tpaemail = "" Then
                                                     Dim messageBoxValue As String = DateTime.Now.ToString("hh:mm:ss tt")
                                                     Dim popupScript As String = "<script type='text/javascript'>alert('Email id is not entered for the insurance');</script>"
-                                                    ClientScript.RegisterStartupScript(Me.GetType(), "Email ID", popupScript, True)
+                                                    ClientScript.RegisterStartupScript(Me.GetType(), "Email ID", popupScript, False)
                                                     mail.Dispose()
                                                 Else
                                                     mail.[To].Add(tpaemail)
@@ -408,6 +416,8 @@ Partial Public Class NS_DischargeRequest
                                                     End If
                                                     smtp.Port = hospDto.smtpport
                                                     smtp.Send(mail)
+                                                    mail.Dispose()
+                                                    smtp.Dispose()
                                                 End If
                                             End If
                                         Else

@@ -67,6 +67,7 @@ Partial Class NS_DischargeRequest
                     hdn_patientno.Value = lstrPatientId
                 End If
             Else
+                hdn_patientno.Value = dt_ipdet.Rows(0)("PT_NO")
                 If Not IsDBNull(dt_ipdet.Rows(0)("IP_NO")) Then
                     lstrPatientId = dt_ipdet.Rows(0)("IP_NO")
                     hdnIPNo.Value = dt_ipdet.Rows(0)("IP_NO")
@@ -159,6 +160,7 @@ Partial Class NS_DischargeRequest
         Catch ex As Exception
             Dim Dfunction As New GenFunction
             Dfunction.AddToLogFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
+            RunScript("ShowError('Error','Failed to load the files.');")
         End Try
     End Sub
     Private Sub RunScript(ByVal Script As String, Optional ByVal addScriptTag As Boolean = False)
@@ -253,7 +255,7 @@ Partial Class NS_DischargeRequest
 
 
                     Dim lstrExtList As IEnumerable(Of String) = From n In sFileTypes
-                                                                Where ClaimExt = n.Trim
+                                                                Where ClaimExt.ToLower = n.Trim.ToLower
                                                                 Select UploadFileID = n.ToString
 
                     If lstrExtList.FirstOrDefault = "" Then
@@ -308,7 +310,7 @@ Partial Class NS_DischargeRequest
                         sFileTypesApp = lstrFileType.Split(",")
 
                         Dim lstrExtList As IEnumerable(Of String) = From n In sFileTypesApp
-                                                                   Where Ext = n.Trim
+                                                                   Where Ext.ToLower = n.Trim.ToLower
                                                                    Select UploadFileID = n.ToString
 
                         If lstrExtList.FirstOrDefault = "" Then
@@ -332,6 +334,7 @@ Partial Class NS_DischargeRequest
         Catch ex As Exception
             Dim Dfunction As New GenFunction
             Dfunction.AddToLogFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
+            RunScript("ShowError('Error','Failed to upload the file.');")
         End Try
     End Sub
 

@@ -56,6 +56,7 @@ Partial Public Class NS_DischargeRequest
                 ElseIf foldertype = "ClaimForm" Then
                     txt_fileupload.SaveAs(sFilePath & Filename_a & orgname)
                 End If
+                orgname = Filename_a & orgname
 
                 Dim Files = orgname
                 Dim websitelink As DataTable = objClsInsuranceBLL.Getweblink()
@@ -71,7 +72,7 @@ Partial Public Class NS_DischargeRequest
                     reqFTP.UseBinary = True
                     reqFTP.KeepAlive = False
                     Dim c As String
-                    c = sFilePath & Filename_a + orgname
+                    c = sFilePath & orgname
                     Dim data() As Byte = Nothing
                     Using fstreeam As New FileStream(c, FileMode.OpenOrCreate)
                         ReDim data(CType(fstreeam.Length, Integer) - 1)
@@ -80,11 +81,13 @@ Partial Public Class NS_DischargeRequest
                         fstreeam.Close()
                     End Using
                     reqFTP.ContentLength = data.Length
-                    Dim dostream As System.IO.Stream = reqFTP.GetRequestStream()
-                    dostream.Write(data, 0, data.Length)
-                    dostream.Close()
+                    Using dostream As System.IO.Stream = reqFTP.GetRequestStream()
+                        dostream.Write(data, 0, data.Length)
+                        dostream.Close()
+                    End Using
 
                     Dim ftpRes As System.Net.FtpWebResponse = reqFTP.GetResponse()
+                    ftpRes.Close()
 
                     'Check if HOC_WEB_IMAGEPATH is filled or not
                     If IsDBNull(websitelink.Rows(0).Item(0)) Then
@@ -248,7 +251,7 @@ Partial Public Class NS_DischargeRequest
                     ImgClaim.Visible = True
 
                 End If
-                ViewState("Pathforsent") = sFilePath & Filename_a + orgname
+                ViewState("Pathforsent") = sFilePath & orgname
                 blnSaveStatus = True
             Else
                 blnSaveStatus = False
@@ -312,10 +315,10 @@ Partial Public Class NS_DischargeRequest
         Me.gridclaimfile_list.DataBind()
         Me.ViewState("Weburlreplcd") = ""
         If Me.gridclaimfile_list.Rows.Count > 0 Then
-            ImageFile.Style("display") = "normal"
+            ImgClaim.Style("display") = "normal"
             Me.hdnCheckFileUploaded1.Value = "3"
         Else
-            ImageFile.Style("display") = "none"
+            ImgClaim.Style("display") = "none"
             Me.hdnCheckFileUploaded1.Value = ""
         End If
 
@@ -409,7 +412,7 @@ Partial Public Class NS_DischargeRequest
         Me.grdfilelist.DataBind()
         Me.ViewState("Weburlreplcd") = ""
         If Me.grdfilelist.Rows.Count > 0 Then
-            ImgClaim.Style("display") = "normal"
+            ImageFile.Style("display") = "normal"
             Me.hdnCheckFileUploaded2.Value = "4"
         Else
             ImageFile.Style("display") = "none"
@@ -478,27 +481,28 @@ Partial Public Class NS_DischargeRequest
             ftpRes.Close()
         Catch ex As Net.WebException
             Dim resp As System.Net.FtpWebResponse = CType(ex.Response, System.Net.FtpWebResponse)
-            resp.Close()
-            If resp.StatusCode = System.Net.FtpStatusCode.ActionNotTakenFileUnavailable Then
+            If resp IsNot Nothing Then resp.Close()
+            If resp IsNot Nothing AndAlso resp.StatusCode = System.Net.FtpStatusCode.ActionNotTakenFileUnavailable Then
                 '550 means Requested action not taken. File unavailable (e.g., file not found, no access).
                 'If folder does not exist create
                 If InStr(resp.StatusDescription, "The system cannot find the path specified") > 0 Then
                     Dim createstatus As Boolean
-                    createstatus = FolderCreate(patientfolder, userName, pass, ftpPath, patientfolder)
+                    createstatus = folder_name <> patientfolder AndAlso FolderCreate(patientfolder, userName, pass, ftpPath, patientfolder)
                     If createstatus = True Then
                         If FolderCreate(folder_name, userName, pass, ftpPath, patientfolder) Then
                             Return True
                         End If
                     Else
-                        Return True
+                        Return False
                     End If
                 Else
                     Return True
                 End If
             End If
-            resp.Close()
+            If resp IsNot Nothing Then resp.Close()
             Dim objExpLog As New GenFunction
             objExpLog.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message() & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
+            Return False
         End Try
         FolderCreate = (True)
     End Function

@@ -82,6 +82,29 @@ Public Class EAuthTests
     End Sub
 
     <Fact>
+    Public Sub ACancelThatIsNotDeliveredOrIsRefusedKeepsTheAuthorization()
+        Dim r = EAuthRequest()
+        Dim b = Browser.SignedIn()
+        b.Open(r)
+        b.Post(Send, "btSave")
+        Dim id = AuthId(r)
+        Scalar("UPDATE eclaim_settings SET paramvalue = 'http://127.0.0.1:1/eauth' WHERE paramid = 'EAUTHLINK'")
+        Try
+            b.Open(r, "S")
+            b.Post(New Dictionary(Of String, String), "btnCancel")
+        Finally
+            Scalar("UPDATE eclaim_settings SET paramvalue = 'http://127.0.0.1:8080/eauth/ValidateTransactions.asmx' WHERE paramid = 'EAUTHLINK'")
+        End Try
+        Assert.Contains("ShowError('Error','Failed to cancel.')", b.Html)
+        Assert.Equal(id, AuthId(r))
+        Scalar("UPDATE visit SET eauth_id = 'EA-unknown' WHERE vsc_slno = 'V' || @p0", r.Key)
+        b.Open(r, "S")
+        b.Post(New Dictionary(Of String, String), "btnCancel")
+        Assert.Contains("ShowError('Error','Failed to cancel.')", b.Html)
+        Assert.Equal("EA-unknown", AuthId(r))
+    End Sub
+
+    <Fact>
     Public Sub ShowsTheEAuthorizationResponses()
         Dim r = EAuthRequest()
         Dim b = Browser.SignedIn()

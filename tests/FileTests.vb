@@ -14,16 +14,20 @@ Public Class FileTests
     End Function
 
     <Fact>
-    Public Sub UploadsAClaimForm()
+    Public Sub UploadsClaimFormsOfTheSameNameAsTwoFiles()
         Dim r = NewRequest()
         Dim b = Browser.SignedIn()
         b.Open(r)
         Upload(b, "txt_fileupload", "btn_upload", "claim form.pdf")
         Assert.Contains("ShowError('Warning','File uploaded.')", b.Html)
-        Assert.Equal(Pdf, File.ReadAllBytes(OnFtp(r.PtNo & "/ClaimForm/claimform.pdf")))
-        Assert.Contains($"href=""http://127.0.0.1:8080/files/PatientDocs/{r.PtNo}/ClaimForm//claimform.pdf""", b.Html)
-        Assert.Equal("claimform.pdf", CStr(Scalar("SELECT filepath FROM query_log WHERE ins_slno = @p0 ORDER BY iqc_slno DESC LIMIT 1", r.SlNo)))
-        Assert.Equal(1L, CLng(Scalar("SELECT count(*) FROM request_file WHERE ins_slno = @p0 AND file_type = 'C' AND file_name = 'claimform.pdf'", r.SlNo)))
+        Dim stored = CStr(Scalar("SELECT filepath FROM query_log WHERE ins_slno = @p0 ORDER BY iqc_slno DESC LIMIT 1", r.SlNo))
+        Assert.Matches("^\d+claimform\.pdf$", stored)
+        Assert.Equal(Pdf, File.ReadAllBytes(OnFtp(r.PtNo & "/ClaimForm/" & stored)))
+        Assert.Contains($"href=""http://127.0.0.1:8080/files/PatientDocs/{r.PtNo}/ClaimForm//{stored}""", b.Html)
+        Assert.Equal(1L, CLng(Scalar("SELECT count(*) FROM request_file WHERE ins_slno = @p0 AND file_type = 'C' AND file_name = @p1", r.SlNo, stored)))
+        Threading.Thread.Sleep(1100)
+        Upload(b, "txt_fileupload", "btn_upload", "claim form.pdf")
+        Assert.Equal(2, Directory.GetFiles(OnFtp(r.PtNo & "/ClaimForm")).Length)
     End Sub
 
     <Fact>
@@ -33,9 +37,11 @@ Public Class FileTests
         b.Open(r)
         Upload(b, "txt_apprfileupload", "btn_apprupload", "approval2.pdf")
         Assert.Contains("ShowError('Warning','File uploaded.')", b.Html)
-        Assert.Equal(Pdf, File.ReadAllBytes(OnFtp(r.PtNo & "/ProcedureRequest/approval2.pdf")))
-        Assert.Contains("value=""approval2.pdf""", b.Html)
-        Assert.Contains($"href=""http://127.0.0.1:8080/files/PatientDocs/{r.PtNo}/ProcedureRequest//approval2.pdf""", b.Html)
+        Dim stored = Path.GetFileName(Assert.Single(Directory.GetFiles(OnFtp(r.PtNo & "/ProcedureRequest"))))
+        Assert.Matches("^\d+approval2\.pdf$", stored)
+        Assert.Equal(Pdf, File.ReadAllBytes(OnFtp(r.PtNo & "/ProcedureRequest/" & stored)))
+        Assert.Contains($"value=""{stored}""", b.Html)
+        Assert.Contains($"href=""http://127.0.0.1:8080/files/PatientDocs/{r.PtNo}/ProcedureRequest//{stored}""", b.Html)
     End Sub
 
     <Fact>
@@ -51,12 +57,38 @@ Public Class FileTests
     End Sub
 
     <Fact>
+    Public Sub AMissingOrUnreachableFtpFolderUploadsNothing()
+        Dim r = NewRequest()
+        Dim b = Browser.SignedIn()
+        b.Open(r)
+        Dim logFile = Path.Combine(Mails.Root(), "src", "Log", "ErrorLog.txt")
+        Dim before = If(File.Exists(logFile), File.ReadAllText(logFile).Length, 0)
+        Dim answer As String
+        Try
+            Scalar("UPDATE hospital SET ftp_imagepath = 'ftp://127.0.0.1:2121/nobase'")
+            Upload(b, "txt_fileupload", "btn_upload", "claim.pdf")
+            Scalar("UPDATE hospital SET ftp_imagepath = 'ftp://127.0.0.1:1'")
+            answer = b.Method("UploadAttachFile", Text.Json.JsonSerializer.Serialize(New With {.data = Convert.ToBase64String(Pdf), .ptno = r.PtNo, .filename = "scan.pdf"}))
+        Finally
+            Scalar("UPDATE hospital SET ftp_imagepath = 'ftp://127.0.0.1:2121'")
+        End Try
+        Assert.Contains("__VIEWSTATE", b.Html)
+        Assert.DoesNotContain("File uploaded.", b.Html)
+        Assert.Contains("""Flag"":""Failure""", answer)
+        Assert.Contains("Method : FolderCreate1 , Exception: ", File.ReadAllText(logFile).Substring(before))
+    End Sub
+
+    <Fact>
     Public Sub AttachesAFileToAProcedureRow()
         Dim r = NewRequest()
         Dim b = Browser.SignedIn()
         Dim answer = Text.Json.JsonDocument.Parse(b.Method("UploadAttachFile", Text.Json.JsonSerializer.Serialize(New With {.data = Convert.ToBase64String(Pdf), .ptno = r.PtNo, .filename = "scan.pdf"}))).RootElement
         Dim url = $"http://127.0.0.1:8080/files/PatientDocs/{r.PtNo}/ProcedureRequestFiles/{r.PtNo}scan.pdf"
         Assert.Equal(("Success", r.PtNo & "scan.pdf", url), (answer.GetProperty("Flag").GetString(), answer.GetProperty("Filename").GetString(), answer.GetProperty("Filepath").GetString()))
+        Assert.Equal(Pdf, b.Client.GetByteArrayAsync(url).Result)
+        answer = Text.Json.JsonDocument.Parse(b.Method("UploadAttachFile", Text.Json.JsonSerializer.Serialize(New With {.data = Convert.ToBase64String(Pdf), .ptno = r.PtNo & "/1", .filename = "scan.pdf"}))).RootElement
+        url = $"http://127.0.0.1:8080/files/PatientDocs/{r.PtNo}/ProcedureRequestFiles/{r.PtNo}1scan.pdf"
+        Assert.Equal(("Success", url), (answer.GetProperty("Flag").GetString(), answer.GetProperty("Filepath").GetString()))
         Assert.Equal(Pdf, b.Client.GetByteArrayAsync(url).Result)
         Dim refused = b.Method("UploadAttachFile", Text.Json.JsonSerializer.Serialize(New With {.data = Convert.ToBase64String(Pdf), .ptno = "../" & r.PtNo, .filename = "scan.pdf"}))
         Assert.Equal("{""Flag"":""Failure""}", refused)
@@ -71,6 +103,8 @@ Public Class FileTests
         Dim answer = b.Method("btnRemovAFileSatus", $"{{""paramData"":{{""ptno"":""{r.PtNo}"",""pattype"":""OP"",""vscslno"":""V{r.Key}"",""qseq"":"""",""divId"":""A"",""slno"":""{seq}"",""flag"":""0""}}}}")
         Assert.Equal("""A""", answer)
         Assert.True(CBool(Scalar("SELECT removed FROM request_file WHERE idn_slno = @p0", seq)))
+        answer = b.Method("btnRemovAFileSatus", $"{{""paramData"":{{""ptno"":""{r.PtNo}"",""pattype"":""OP"",""vscslno"":""V{r.Key}"",""qseq"":"""",""divId"":""A"",""slno"":"""",""flag"":""0""}}}}")
+        Assert.Equal("""False""", answer)
         b.Post(New Dictionary(Of String, String) From {{"grdfilelist$ctl02$hidIqcSlno", ""}}, target:="btngrdreload")
         Assert.DoesNotContain("approval1.pdf", b.Html)
         Assert.Contains("claim1.pdf", b.Html)

@@ -23,6 +23,17 @@ Public Class QueryTests
     End Sub
 
     <Fact>
+    Public Sub ShowsInternalAndExternalRepliesWithNoAskedToAsInsurance()
+        Dim r = NewRequest()
+        Scalar("INSERT INTO query_log (ins_slno, iqc_status, iqc_querytype, type, usc_code, query, qdatetime) VALUES" &
+               " (@p0, 'E', 'I', 'REP', 'U1', 'Noted internally', '2026-12-11 08:00'), (@p0, 'E', 'E', 'REP', 'U1', 'Approved by insurer', '2026-12-12 09:00')", r.SlNo)
+        Dim b = Browser.SignedIn()
+        b.Open(r)
+        Assert.Matches("Replied </strong></i><div class='RUserType' title='Insurance'[^>]*>I</div><i><strong>11/12/2026 08:00:00 AM.*>Noted internally<", b.Html)
+        Assert.Matches("Replied </strong></i><div class='RUserType' title='Insurance'[^>]*>I</div><img class='RUserType' title='External Query'.*>Approved by insurer<", b.Html)
+    End Sub
+
+    <Fact>
     Public Sub SaveRefusesAnEmptyQueryTheSameStatusAndASendWhileAQueryIsOpen()
         Dim r = NewRequest()
         Dim b = Browser.SignedIn()

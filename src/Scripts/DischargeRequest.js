@@ -135,7 +135,8 @@ $(document).on('click', 'img.filedelete', function () {
         qseq: claim ? '' : (rowField(row, 'hid_qseq').val() || ''),
         divId: claim ? 'C' : 'A',
         slno: rowField(row, claim ? 'hidseq_cl' : 'hidseq').val() || '',
-        flag: '0'
+        // a row not saved yet has no sequence: the page only drops it from the grid
+        flag: rowField(row, claim ? 'hidseq_cl' : 'hidseq').val() ? '0' : (claim ? '1' : '2')
     };
     callPageMethod('btnRemovAFileSatus', { paramData: param }, function (result) {
         if (result == 'False') {
