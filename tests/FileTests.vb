@@ -13,6 +13,16 @@ Public Class FileTests
         Return b.Post(None, button, files:=New Dictionary(Of String, (Name As String, Content As Byte())) From {{field, (name, Pdf)}})
     End Function
 
+    ''' <summary>Attaches scan.pdf to a procedure row as the page's script does; gives back the answer as JSON text.</summary>
+    Private Shared Function Attach(b As Browser, ptno As String) As String
+        Return b.Method("UploadAttachFile", Text.Json.JsonSerializer.Serialize(New With {.data = Convert.ToBase64String(Pdf), .ptno = ptno, .filename = "scan.pdf"}))
+    End Function
+
+    ''' <summary>Removes an approval (A) or claim (C) file of an OP request as the delete icon does.</summary>
+    Private Shared Function Remove(b As Browser, r As (SlNo As Integer, PtNo As String, Key As String), divId As String, slno As String) As String
+        Return b.Method("btnRemovAFileSatus", $"{{""paramData"":{{""ptno"":""{r.PtNo}"",""pattype"":""OP"",""vscslno"":""V{r.Key}"",""qseq"":"""",""divId"":""{divId}"",""slno"":""{slno}"",""flag"":""0""}}}}")
+    End Function
+
     <Fact>
     Public Sub UploadsClaimFormsOfTheSameNameAsTwoFiles()
         Dim r = NewRequest()
@@ -68,7 +78,7 @@ Public Class FileTests
             Scalar("UPDATE hospital SET ftp_imagepath = 'ftp://127.0.0.1:2121/nobase'")
             Upload(b, "txt_fileupload", "btn_upload", "claim.pdf")
             Scalar("UPDATE hospital SET ftp_imagepath = 'ftp://127.0.0.1:1'")
-            answer = b.Method("UploadAttachFile", Text.Json.JsonSerializer.Serialize(New With {.data = Convert.ToBase64String(Pdf), .ptno = r.PtNo, .filename = "scan.pdf"}))
+            answer = Attach(b, r.PtNo)
         Finally
             Scalar("UPDATE hospital SET ftp_imagepath = 'ftp://127.0.0.1:2121'")
         End Try
@@ -82,15 +92,15 @@ Public Class FileTests
     Public Sub AttachesAFileToAProcedureRow()
         Dim r = NewRequest()
         Dim b = Browser.SignedIn()
-        Dim answer = Text.Json.JsonDocument.Parse(b.Method("UploadAttachFile", Text.Json.JsonSerializer.Serialize(New With {.data = Convert.ToBase64String(Pdf), .ptno = r.PtNo, .filename = "scan.pdf"}))).RootElement
+        Dim answer = Text.Json.JsonDocument.Parse(Attach(b, r.PtNo)).RootElement
         Dim url = $"http://127.0.0.1:8080/files/PatientDocs/{r.PtNo}/ProcedureRequestFiles/{r.PtNo}scan.pdf"
         Assert.Equal(("Success", r.PtNo & "scan.pdf", url), (answer.GetProperty("Flag").GetString(), answer.GetProperty("Filename").GetString(), answer.GetProperty("Filepath").GetString()))
         Assert.Equal(Pdf, b.Client.GetByteArrayAsync(url).Result)
-        answer = Text.Json.JsonDocument.Parse(b.Method("UploadAttachFile", Text.Json.JsonSerializer.Serialize(New With {.data = Convert.ToBase64String(Pdf), .ptno = r.PtNo & "/1", .filename = "scan.pdf"}))).RootElement
+        answer = Text.Json.JsonDocument.Parse(Attach(b, r.PtNo & "/1")).RootElement
         url = $"http://127.0.0.1:8080/files/PatientDocs/{r.PtNo}/ProcedureRequestFiles/{r.PtNo}1scan.pdf"
         Assert.Equal(("Success", url), (answer.GetProperty("Flag").GetString(), answer.GetProperty("Filepath").GetString()))
         Assert.Equal(Pdf, b.Client.GetByteArrayAsync(url).Result)
-        Dim refused = b.Method("UploadAttachFile", Text.Json.JsonSerializer.Serialize(New With {.data = Convert.ToBase64String(Pdf), .ptno = "../" & r.PtNo, .filename = "scan.pdf"}))
+        Dim refused = Attach(b, "../" & r.PtNo)
         Assert.Equal("{""Flag"":""Failure""}", refused)
     End Sub
 
@@ -100,16 +110,16 @@ Public Class FileTests
         Dim b = Browser.SignedIn()
         b.Open(r)
         Dim seq = CInt(Scalar("SELECT idn_slno FROM request_file WHERE ins_slno = @p0 AND file_type = 'A'", r.SlNo))
-        Dim answer = b.Method("btnRemovAFileSatus", $"{{""paramData"":{{""ptno"":""{r.PtNo}"",""pattype"":""OP"",""vscslno"":""V{r.Key}"",""qseq"":"""",""divId"":""A"",""slno"":""{seq}"",""flag"":""0""}}}}")
+        Dim answer = Remove(b, r, "A", seq)
         Assert.Equal("""A""", answer)
         Assert.True(CBool(Scalar("SELECT removed FROM request_file WHERE idn_slno = @p0", seq)))
-        answer = b.Method("btnRemovAFileSatus", $"{{""paramData"":{{""ptno"":""{r.PtNo}"",""pattype"":""OP"",""vscslno"":""V{r.Key}"",""qseq"":"""",""divId"":""A"",""slno"":"""",""flag"":""0""}}}}")
+        answer = Remove(b, r, "A", "")
         Assert.Equal("""False""", answer)
         b.Post(New Dictionary(Of String, String) From {{"grdfilelist$ctl02$hidIqcSlno", ""}}, target:="btngrdreload")
         Assert.DoesNotContain("approval1.pdf", b.Html)
         Assert.Contains("claim1.pdf", b.Html)
         Dim claim = CInt(Scalar("SELECT idn_slno FROM request_file WHERE ins_slno = @p0 AND file_type = 'C'", r.SlNo))
-        answer = b.Method("btnRemovAFileSatus", $"{{""paramData"":{{""ptno"":""{r.PtNo}"",""pattype"":""OP"",""vscslno"":""V{r.Key}"",""qseq"":"""",""divId"":""C"",""slno"":""{claim}"",""flag"":""0""}}}}")
+        answer = Remove(b, r, "C", claim)
         Assert.Equal("""C""", answer)
         b.Post(New Dictionary(Of String, String) From {{"gridclaimfile_list$ctl02$hidIqcSlno_cl", ""}}, target:="btngrdreload_cl")
         Assert.DoesNotContain("value=""claim1.pdf""", b.Html)
