@@ -20,9 +20,7 @@ Partial Public Class NS_DischargeRequest
     Private Function FileUpload(ByVal foldertype As String, ByVal FileName As String, ByVal sFilePath As String, ByVal folderName As String, ByVal patientfolder As String, ByVal rootfolder As String) As Boolean
 
         Dim objClsInsuranceBLL As New InsuranceBLL
-        Dim objClsInsuranceDto As New InsuranceDto
-        Dim objClsDB As New ClassDbFunctions
-        Dim Filename_a As String
+        Dim timeStamp As String
         Dim virtualPath As String
 
         Dim blnSaveStatus As Boolean = False
@@ -33,32 +31,29 @@ Partial Public Class NS_DischargeRequest
             Dim objSettingsDto As New HospitalSettingsDto
 
             objSettingsDto = objSettingsBll.GetHospitalSettings
-            Dim Fname(2) As String
-            Dim patno() As String
-            patno = CType(divLbl_pId.InnerText, String).Split("/")
+            Dim nameParts(2) As String
             If FolderCreate(folderName, objSettingsDto.FtpUserName, objSettingsDto.FtpPassword, objSettingsDto.FtpImagePath, patientfolder) Then
-                Dim name As Integer
+                Dim dotIndex As Integer
                 Dim orgname As String
                 FileName = Path.GetFileName(FileName)
-                name = FileName.LastIndexOf(".")
-                If name > 0 Then
-                    Fname(0) = FileName.Substring(0, name)
-                    Fname(1) = FileName.Substring(name + 1)
+                dotIndex = FileName.LastIndexOf(".")
+                If dotIndex > 0 Then
+                    nameParts(0) = FileName.Substring(0, dotIndex)
+                    nameParts(1) = FileName.Substring(dotIndex + 1)
                 End If
-                orgname = Fname(0)
-                If Fname.Length > 1 Then
-                    orgname = orgname + "." + Fname(1)
+                orgname = nameParts(0)
+                If nameParts.Length > 1 Then
+                    orgname = orgname + "." + nameParts(1)
                 End If
-                Filename_a = String.Concat(Day(DateTime.Now).ToString.Trim, Month(DateTime.Now).ToString.Trim, Year(DateTime.Now).ToString.Trim, Hour(DateTime.Now).ToString.Trim, Minute(DateTime.Now).ToString.Trim, Second(DateTime.Now).ToString.Trim)
+                timeStamp = String.Concat(Day(DateTime.Now).ToString.Trim, Month(DateTime.Now).ToString.Trim, Year(DateTime.Now).ToString.Trim, Hour(DateTime.Now).ToString.Trim, Minute(DateTime.Now).ToString.Trim, Second(DateTime.Now).ToString.Trim)
                 If foldertype = "ProcedureRequest" Then
-                    txt_apprfileupload.SaveAs(sFilePath & Filename_a & orgname)
-                    hdnQueryAttachFile.Value = Filename_a & orgname
+                    txt_apprfileupload.SaveAs(sFilePath & timeStamp & orgname)
+                    hdnQueryAttachFile.Value = timeStamp & orgname
                 ElseIf foldertype = "ClaimForm" Then
-                    txt_fileupload.SaveAs(sFilePath & Filename_a & orgname)
+                    txt_fileupload.SaveAs(sFilePath & timeStamp & orgname)
                 End If
-                orgname = Filename_a & orgname
+                orgname = timeStamp & orgname
 
-                Dim Files = orgname
                 Dim websitelink As DataTable = objClsInsuranceBLL.Getweblink()
                 Try
                     Dim requestUriString As String
@@ -71,14 +66,14 @@ Partial Public Class NS_DischargeRequest
                     reqFTP.UsePassive = True
                     reqFTP.UseBinary = True
                     reqFTP.KeepAlive = False
-                    Dim c As String
-                    c = sFilePath & orgname
+                    Dim localFile As String
+                    localFile = sFilePath & orgname
                     Dim data() As Byte = Nothing
-                    Using fstreeam As New FileStream(c, FileMode.OpenOrCreate)
-                        ReDim data(CType(fstreeam.Length, Integer) - 1)
-                        fstreeam.Read(data, 0, CType(fstreeam.Length, Integer))
-                        fstreeam.Flush()
-                        fstreeam.Close()
+                    Using fstream As New FileStream(localFile, FileMode.OpenOrCreate)
+                        ReDim data(CType(fstream.Length, Integer) - 1)
+                        fstream.Read(data, 0, CType(fstream.Length, Integer))
+                        fstream.Flush()
+                        fstream.Close()
                     End Using
                     reqFTP.ContentLength = data.Length
                     Using dostream As System.IO.Stream = reqFTP.GetRequestStream()
@@ -107,7 +102,6 @@ Partial Public Class NS_DischargeRequest
                     End If
 
                 Catch ex As Net.WebException
-                    Dim resp As System.Net.FtpWebResponse = CType(ex.Response, System.Net.FtpWebResponse)
                     Dim objExpLog As New GenFunction
 
                     objExpLog.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message() & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
@@ -121,18 +115,15 @@ Partial Public Class NS_DischargeRequest
                 'This path is for showing URL link
                 If folderName = ViewState("ProCDocs") Then
                     Me.ViewState("Weburl") = Me.lblFile.Value
-                    Me.ViewState("items_app") += Files & "~"
+                    Me.ViewState("items_app") += orgname & "~"
                     ImageFile.Visible = True
                     _a_file.Visible = True
-                    ImageFile.Visible = True
 
                     Dim dtapp As New DataTable
                     Dim dtapp_update As New DataTable
                     Dim rw_app As DataRow
                     Dim sCounter_app As Integer = 0
                     Dim GridC_app As Integer = 0
-                    Dim slCountapp As String = String.Empty
-                    Dim strdate As String = ""
                     dtapp.Columns.Add("SlNo")
                     dtapp.Columns.Add("apprfile")
                     dtapp.Columns.Add("apprfilepath")
@@ -149,9 +140,8 @@ Partial Public Class NS_DischargeRequest
 
                     If dtprereq_view.Rows.Count > 0 Then
                         For sCounter_app = 0 To dtprereq_view.Rows.Count - 1
-                            strdate = CType(Val(sCounter_app), Double) + 1
                             rw_app = dtapp.NewRow()
-                            rw_app("SlNo") = strdate
+                            rw_app("SlNo") = sCounter_app + 1
                             rw_app("apprfile") = dtprereq_view.Rows(sCounter_app).Item("apprfilepath").ToString
                             rw_app("apprfilepath") = virtualPath & "/" & rootfolder & Me.hdn_patientno.Value & "/" & hidFolderName.Value.Trim & "/" & dtprereq_view.Rows(sCounter_app).Item("apprfilepath")
                             rw_app("IQC_SLNO") = dtprereq_view.Rows(sCounter_app).Item("IQC_SLNO").ToString
@@ -163,7 +153,7 @@ Partial Public Class NS_DischargeRequest
                         Next
 
                         For GridC_app = sCounter_app To Me.grdfilelist.Rows.Count - 1
-                            If CType((CType(Me.grdfilelist.Rows(GridC_app).FindControl("hidIqcSlno"), HtmlInputHidden).Value), String) <> String.Empty Then
+                            If CType(Me.grdfilelist.Rows(GridC_app).FindControl("hidIqcSlno"), HtmlInputHidden).Value <> String.Empty Then
                                 rw_app = dtapp.NewRow()
                                 rw_app("SlNo") = Me.grdfilelist.Rows(GridC_app).Cells(0).Text
                                 rw_app("apprfile") = CType(Me.grdfilelist.Rows(GridC_app).FindControl("txtfilename"), HtmlInputText).Value
@@ -177,7 +167,7 @@ Partial Public Class NS_DischargeRequest
                                 Exit For
                             End If
                         Next
-                        dtapp.Rows.Add(GridC_app + 1, Files, virtualPath & "/" & folderName & "/" & orgname, Me.grdProcDetls.DataKeys(0).Values(0).ToString, "")
+                        dtapp.Rows.Add(GridC_app + 1, orgname, virtualPath & "/" & folderName & "/" & orgname, Me.grdProcDetls.DataKeys(0).Values(0).ToString, "")
                         dtapp_update.Merge(dtapp)
                         Me.grdfilelist.DataSource = dtapp_update
                         Me.grdfilelist.DataBind()
@@ -187,7 +177,7 @@ Partial Public Class NS_DischargeRequest
                         Me.hdnCheckFileUploaded2.Value = "4"
                     Else
                         For GridC_app = 0 To Me.grdfilelist.Rows.Count - 1
-                            If CType((CType(Me.grdfilelist.Rows(GridC_app).FindControl("hidIqcSlno"), HtmlInputHidden).Value), String) <> String.Empty Then
+                            If CType(Me.grdfilelist.Rows(GridC_app).FindControl("hidIqcSlno"), HtmlInputHidden).Value <> String.Empty Then
                                 rw_app = dtapp.NewRow()
                                 rw_app("SlNo") = Me.grdfilelist.Rows(GridC_app).Cells(0).Text
                                 rw_app("apprfile") = CType(Me.grdfilelist.Rows(GridC_app).FindControl("txtfilename"), HtmlInputText).Value
@@ -201,7 +191,7 @@ Partial Public Class NS_DischargeRequest
                                 Exit For
                             End If
                         Next
-                        dtapp.Rows.Add(GridC_app + 1, Files, virtualPath & "/" & folderName & "/" & orgname, Me.grdProcDetls.DataKeys(0).Values(0).ToString, "")
+                        dtapp.Rows.Add(GridC_app + 1, orgname, virtualPath & "/" & folderName & "/" & orgname, Me.grdProcDetls.DataKeys(0).Values(0).ToString, "")
                         dtapp_update.Merge(dtapp)
                         Me.grdfilelist.DataSource = dtapp_update
                         Me.grdfilelist.DataBind()
@@ -217,10 +207,8 @@ Partial Public Class NS_DischargeRequest
                     Dim objclDt As New DataTable
                     Dim objclDtU As New DataTable
                     Dim objrow As DataRow
-                    Dim slCount As String = String.Empty
                     Dim cnt As Integer = 0
-                    Dim bTest_cl As Boolean = False
-                    ViewState("items") = Files & "~"
+                    ViewState("items") = orgname & "~"
                     'showing grid design bind data in grid
                     objclDt.Columns.Add("SlNo")
                     objclDt.Columns.Add("sfpath")
@@ -230,7 +218,7 @@ Partial Public Class NS_DischargeRequest
 
 
                     For cnt = 0 To Me.gridclaimfile_list.Rows.Count - 1
-                        If CType((CType(Me.gridclaimfile_list.Rows(cnt).FindControl("hidIqcSlno_cl"), HtmlInputHidden).Value), String) <> String.Empty Then
+                        If CType(Me.gridclaimfile_list.Rows(cnt).FindControl("hidIqcSlno_cl"), HtmlInputHidden).Value <> String.Empty Then
                             objrow = objclDt.NewRow()
                             objrow("SlNo") = Me.gridclaimfile_list.Rows(cnt).Cells(0).Text
                             objrow("sfpath") = CType(Me.gridclaimfile_list.Rows(cnt).FindControl("txt_cl_filename"), HtmlInputText).Value
@@ -244,7 +232,7 @@ Partial Public Class NS_DischargeRequest
                         End If
                     Next
 
-                    objclDt.Rows.Add(cnt + 1, Files, virtualPath & "/" & folderName & "/" & orgname, Me.grdProcDetls.DataKeys(0).Values(0).ToString, "")
+                    objclDt.Rows.Add(cnt + 1, orgname, virtualPath & "/" & folderName & "/" & orgname, Me.grdProcDetls.DataKeys(0).Values(0).ToString, "")
                     objclDtU.Merge(objclDt)
                     Me.gridclaimfile_list.DataSource = objclDtU
                     Me.gridclaimfile_list.DataBind()
@@ -289,7 +277,6 @@ Partial Public Class NS_DischargeRequest
         Dim GridC As Integer
 
         Dim cnt As Integer = 1
-        Dim txt As String = ""
         GridC = 0
         objclDt.Columns.Add("SlNo")
         objclDt.Columns.Add("sfpath")
@@ -298,9 +285,9 @@ Partial Public Class NS_DischargeRequest
         objclDt.Columns.Add("pdnslno")
 
         For GridC = 0 To Me.gridclaimfile_list.Rows.Count - 1
-            If CType((CType(Me.gridclaimfile_list.Rows(GridC).FindControl("hidIqcSlno_cl"), HtmlInputHidden).Value), String) <> String.Empty Then
+            If CType(Me.gridclaimfile_list.Rows(GridC).FindControl("hidIqcSlno_cl"), HtmlInputHidden).Value <> String.Empty Then
                 objrow = objclDt.NewRow()
-                objrow("SlNo") = Val(cnt)
+                objrow("SlNo") = cnt
                 objrow("sfpath") = CType(Me.gridclaimfile_list.Rows(GridC).FindControl("txt_cl_filename"), HtmlInputText).Value
                 objrow("sfilepath") = CType(Me.gridclaimfile_list.Rows(GridC).FindControl("hid_cl_filepath"), HtmlInputHidden).Value
                 objrow("IQC_SLNO") = CType(Me.gridclaimfile_list.Rows(GridC).FindControl("hidIqcSlno_cl"), HtmlInputHidden).Value
@@ -382,7 +369,6 @@ Partial Public Class NS_DischargeRequest
         Dim GridC As Integer
 
         Dim cnt As Integer = 1
-        Dim txt As String = ""
         GridC = 0
         objclDt.Columns.Add("SlNo")
         objclDt.Columns.Add("apprfile")
@@ -392,10 +378,10 @@ Partial Public Class NS_DischargeRequest
         objclDt.Columns.Add("IDN_QUERYSEQUENCE")
 
         For GridC = 0 To Me.grdfilelist.Rows.Count - 1
-            If CType((CType(Me.grdfilelist.Rows(GridC).FindControl("hidIqcSlno"), HtmlInputHidden).Value), String) <> String.Empty Then
+            If CType(Me.grdfilelist.Rows(GridC).FindControl("hidIqcSlno"), HtmlInputHidden).Value <> String.Empty Then
 
                 objrow = objclDt.NewRow()
-                objrow("SlNo") = Val(cnt)
+                objrow("SlNo") = cnt
                 objrow("apprfile") = CType(Me.grdfilelist.Rows(GridC).FindControl("txtfilename"), HtmlInputText).Value
                 objrow("apprfilepath") = CType(Me.grdfilelist.Rows(GridC).FindControl("hidfilepath"), HtmlInputHidden).Value
                 objrow("IQC_SLNO") = CType(Me.grdfilelist.Rows(GridC).FindControl("hidIqcSlno"), HtmlInputHidden).Value
@@ -504,7 +490,7 @@ Partial Public Class NS_DischargeRequest
             objExpLog.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message() & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
             Return False
         End Try
-        FolderCreate = (True)
+        Return True
     End Function
 
 End Class
