@@ -22,29 +22,21 @@ Partial Public Class NS_DischargeRequest
     Protected Sub SaveButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btSave.Click
         Try
             Dim bll As New InsuranceBLL()
-            Dim dto As New InsurancePreRequestMasterDto
             Dim hospital As New List(Of HospitalDto)
             Dim hbll As New HospitalBLL
             Dim criteriaObj As New Criteria
             criteriaObj.GetCriteria()
             hospital = hbll.Retrieve(criteriaObj)
             Dim mail As New MailMessage
-            Dim mailcc As New MailMessage
-            Dim slno As ArrayList = New ArrayList()
-            Dim filenames As ArrayList = New ArrayList()
             Dim messages As String = ""
             Dim priflag As Boolean = False
-            Dim objbll As New InsuranceBLL
             Dim mailBody As String = ""
-            Dim mimageurl As String = ""
             Dim dt As New DataTable
-            dt = objbll.Getweblink()
+            dt = bll.Getweblink()
             Dim genF As New GenFunction
             ' With no claim file, the stored replacement URL is cleared so no earlier value
             ' carries over.
             If lblClaim.Value = "" Then
-                If _a_claim.InnerText = "" Then
-                End If
                 ViewState("Weburlreplcd") = ""
             End If
             ' With no uploaded file, the stored web URL is cleared as well.
@@ -63,7 +55,6 @@ Partial Public Class NS_DischargeRequest
                 Dim i As Integer = 0
                 Dim c As Integer = 0
                 Dim result As Boolean
-                Dim id(grdProcDetls.Rows.Count - 1) As String
                 Dim rowindx As Integer
                 If grdProcDetls.Rows.Count > 0 Then
                     Dim eauth As New InsEAuthorsation
@@ -132,21 +123,19 @@ Partial Public Class NS_DischargeRequest
                             hospDto.mailidpwd = ConfigurationManager.AppSettings("FallbackMailPassword")
                             hospDto.sslenable = 1
                         End If
-                        ' The priority label reads "priority/procedure". For example,
-                        ' "Urgent/Angioplasty" gives primsg "Urgent" and procname "Angioplasty".
+                        ' The priority label reads "priority / patient type". For example,
+                        ' "High  /  OP" gives primsg "High" and patientType "OP".
                         ' Only the first two parts are used, and text with no "/" throws when
                         ' reading splitpri(1).
                         Dim pritxt As String = divLbl_priority.InnerText.Trim
                         Dim splitpri As String() = pritxt.Split("/")
                         Dim primsg As String = splitpri(0)
-                        Dim procname As String = splitpri(1)
+                        Dim patientType As String = splitpri(1)
                         Dim copyfilePath As String = Server.MapPath("~/Insurance/html/InsuranceRequestSentMailPattern.htm")
                         Dim templateFile As FileInfo = New FileInfo(copyfilePath)
                         Dim strRead As StreamReader = templateFile.OpenText()
                         mailBody = ""
-                        mimageurl = ""
                         mailBody = Server.HtmlDecode(strRead.ReadToEnd())
-                        mimageurl = mailBody
                         strRead.Close()
                         Dim strbuilder As StringBuilder = New StringBuilder()
                         strbuilder.AppendLine("<table class='TableData' cellspacing='0' cellpadding='4' style='width:100%;'>")
@@ -182,7 +171,7 @@ Partial Public Class NS_DischargeRequest
                         strbuilder.AppendLine("<td class='TableData'style='width:12%;white-space:normal;' >" + Me.divLbl_PolicyNo.InnerText + "</td>")
                         strbuilder.AppendLine("<td class='TableData'style='white-space:normal;' >" + Me.divLbl_pId.InnerText + "</td>")
                         strbuilder.AppendLine("<td class='TableData'style='white-space:normal;' >" + Me.divLbl_PatientName.InnerText + "</td>")
-                        strbuilder.AppendLine("<td class='TableData'style='width:15%;white-space:normal;' >" + procname + "</td>")
+                        strbuilder.AppendLine("<td class='TableData'style='width:15%;white-space:normal;' >" + patientType + "</td>")
                         strbuilder.AppendLine("<td class='TableData'style='width:8%;white-space:normal;' >" + Me.divLbl_TpaName.InnerText + "</td>")
                         strbuilder.AppendLine("<td class='TableData'style='width:8%;white-space:normal;' >" + Me.divLbl_InsComp.InnerText + "</td>")
                         strbuilder.AppendLine("<td class='TableData'style='text-align:right;width:12%;white-space:normal;' >" + Me.divLbl_DocName.InnerText + "</td>")
@@ -197,12 +186,11 @@ Partial Public Class NS_DischargeRequest
                         Dim renderBuilder As StringBuilder = New StringBuilder()
                         Dim renderWriter As StringWriter = New StringWriter(renderBuilder)
                         Dim htmlWriter As HtmlTextWriter = New HtmlTextWriter(renderWriter)
-                        ' A Literal renders its Text as it stands, so divvv holds the same markup
-                        ' as strbuilder.
+                        ' A Literal renders its Text as it stands, so summaryTable holds the same
+                        ' markup as strbuilder.
                         contentLiteral.RenderControl(htmlWriter)
-                        Dim divvv As String = renderBuilder.ToString()
+                        Dim summaryTable As String = renderBuilder.ToString()
                         mail.IsBodyHtml = True
-                        mailcc.IsBodyHtml = True
                         mailBody = Replace(mailBody, "[Head]", "Procedure Requested Details")
                         mailBody = Replace(mailBody, "[INSURANCE]", hospDto.HospitalName)
                         ' The [INSURANCE] placeholders are filled from the hospital record.
@@ -212,7 +200,7 @@ Partial Public Class NS_DischargeRequest
                         ' [Date] shows the month as an abbreviated name in the current culture.
                         ' [PrintDate] uses the invariant culture with 12-hour time.
                         mailBody = Replace(mailBody, "[Date]", DateTime.Today.Date.ToString("dd/MMM/yyyy"))
-                        mailBody = mailBody.Replace("[Content1]", divvv)
+                        mailBody = mailBody.Replace("[Content1]", summaryTable)
                         mailBody = mailBody.Replace("[PrintDate]", System.DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture))
                         Dim ds As New DataTable
                         Dim tpaemail As String = ""
@@ -276,7 +264,6 @@ Partial Public Class NS_DischargeRequest
                                                 ' The extra file is attached only when
                                                 ' ViewState("Pathforsent") has been set.
                                                 If ViewState("Pathforsent") <> Nothing Then
-                                                    Dim weburlValue As Object = ViewState("Weburlreplcd")
                                                     ' The first column of the first Getweblink row must
                                                     ' not be null. The check only runs when an extra
                                                     ' attachment is present, and the exception ends the
@@ -284,8 +271,6 @@ Partial Public Class NS_DischargeRequest
                                                     If IsDBNull(dt.Rows(0)(0)) Then
                                                         Throw New Exception("Field HOC_WEB_IMAGEPATH in hospital table is empty")
                                                     Else
-                                                        'FROM TABLE
-                                                        Dim Path1 As String = dt.Rows(0)(0).ToString()
                                                         hidFolderName.Value = "ClaimForm"
                                                         ' A missing PatientFileFolder key defaults to
                                                         ' "PatientDocs/", an empty key gives "", and any
@@ -370,7 +355,6 @@ Partial Public Class NS_DischargeRequest
                                                 mail.Body = mailBody
                                                 mail.From = New MailAddress(hospDto.flashmail)
                                                 If tpaemail = "" Then
-                                                    Dim messageBoxValue As String = DateTime.Now.ToString("hh:mm:ss tt")
                                                     Dim popupScript As String = "<script type='text/javascript'>alert('Email id is not entered for the insurance');</script>"
                                                     ClientScript.RegisterStartupScript(Me.GetType(), "Email ID", popupScript, False)
                                                     mail.Dispose()
@@ -381,12 +365,9 @@ Partial Public Class NS_DischargeRequest
                                                     imagepath.ContentId = "HospitalLogo.png"
                                                     mail.Attachments.Add(imagepath)
                                                     If ViewState("Pathforsent") <> Nothing Then
-                                                        Dim weburlValue As Object = ViewState("Weburlreplcd")
                                                         If IsDBNull(dt.Rows(0)(0)) Then
                                                             Throw New Exception("Field HOC_WEB_IMAGEPATH in hospital table is empty")
                                                         Else
-                                                            'FROM TABLE
-                                                            Dim Path1 As String = dt.Rows(0)(0).ToString()
                                                             hidFolderName.Value = "ClaimForm"
                                                             Dim SrcFileDir As String = ConfigurationManager.AppSettings("PatientFileFolder")
                                                             If IsNothing(SrcFileDir) Then
