@@ -24,14 +24,11 @@ Partial Class NS_DischargeRequest
     Private Sub LoadPageContent_opstatus()
         Try
             Dim ibll As New Cylaza.Mediware.CAS.Domain.InsuranceBLL
-            Dim dt_ipdet, dt_patimagedetails, dt_weburl As New DataTable
+            Dim dt_ipdet, dt_patimagedetails As New DataTable
             Dim row As DataRow
             Dim lstrDocSno, lstrPatientId, lstrPType As String
-            Dim sMessage As New System.Text.StringBuilder
             Dim selector As String
             Dim lstrFolderName, lstrTargetSubFolderPath, lstrPatFolder, lstrAppFileName, lstrClaimFileName As String
-            Dim grdrowsession As Object
-            Dim Dfunction As New GenFunction
             hdnSlno.Value = Request.QueryString("SlNo")
             ImageFile.Visible = False
 
@@ -74,9 +71,8 @@ Partial Class NS_DischargeRequest
                 End If
             End If
 
-            Dim ObjInsuranceBLL = New Cylaza.Mediware.CAS.Domain.InsuranceBLL
             Dim WbDT As DataTable
-            WbDT = ObjInsuranceBLL.Getweblink()
+            WbDT = ibll.Getweblink()
             Dim WebPath As String
             If IsDBNull(WbDT.Rows(0).Item(0)) Then
                 Throw New Exception("Field HOC_WEB_IMAGEPATH in hospital table is empty")
@@ -140,7 +136,6 @@ Partial Class NS_DischargeRequest
                 End If
             Else
                 Me.ViewState("Weburl") = ""
-                grdrowsession = Me.ViewState("Weburl")
                 If Me.ViewState("Weburl") <> Nothing Or Me.ViewState("Weburl") <> "" Then
 
                     ImageFile.Visible = True
@@ -197,14 +192,10 @@ Partial Class NS_DischargeRequest
         Dim lstrfilepath As String = Server.MapPath(".") & "\..\Documents\Temp\"
         Dim sSource = divLbl_pId.InnerText
         Dim splitsource As String()
-        Dim lstraspxfile As String = ""
         splitsource = sSource.Split("/")
-        Dim objDbFunctions As New ClassDbFunctions
-        Dim lstrClientName As String
+        Dim lstrPatientFileFolder As String
 
         Dim ibll As New Cylaza.Mediware.CAS.Domain.InsuranceBLL
-        Dim ObjPhyFileBLL As New Cylaza.Mediware.CAS.Domain.PhyFileBLL
-        Dim WebDT As New DataTable
 
         If Flag = "PD" Or Flag = "PRD" Then
             hidFolderName.Value = "ProcedureRequest"
@@ -212,21 +203,21 @@ Partial Class NS_DischargeRequest
             hidFolderName.Value = "ClaimForm"
         End If
 
-        lstrClientName = ConfigurationManager.AppSettings("PatientFileFolder")
-        If IsNothing(lstrClientName) Then
-            lstrClientName = "PatientDocs/"
+        lstrPatientFileFolder = ConfigurationManager.AppSettings("PatientFileFolder")
+        If IsNothing(lstrPatientFileFolder) Then
+            lstrPatientFileFolder = "PatientDocs/"
 
-        ElseIf String.IsNullOrEmpty(lstrClientName) Then
-            lstrClientName = ""
+        ElseIf String.IsNullOrEmpty(lstrPatientFileFolder) Then
+            lstrPatientFileFolder = ""
         Else
-            lstrClientName = lstrClientName & "/"
+            lstrPatientFileFolder = lstrPatientFileFolder & "/"
         End If
 
-        Dim lstrPatience_Folder As String = lstrClientName & splitsource(0).Trim & "/" & hidFolderName.Value.Trim & "/"
+        Dim lstrPatient_Folder As String = lstrPatientFileFolder & splitsource(0).Trim & "/" & hidFolderName.Value.Trim & "/"
         If Flag = "PD" Or Flag = "PRD" Then
-            Me.ViewState("ProCDocs") = lstrPatience_Folder
+            Me.ViewState("ProCDocs") = lstrPatient_Folder
         ElseIf Flag = "CF" Then
-            Me.ViewState("ClaimDocs") = lstrPatience_Folder
+            Me.ViewState("ClaimDocs") = lstrPatient_Folder
         End If
 
         Try
@@ -262,7 +253,7 @@ Partial Class NS_DischargeRequest
                         RunScript("ShowError('Warning','Uploaded file type is not allowed');")
                         Exit Sub
                     End If
-                    If (FileUpload(hidFolderName.Value, Me.ViewState("filename"), lstrfilepath, lstrPatience_Folder, lstrClientName & splitsource(0).Trim & "/", lstrClientName) = True) Then
+                    If (FileUpload(hidFolderName.Value, Me.ViewState("filename"), lstrfilepath, lstrPatient_Folder, lstrPatientFileFolder & splitsource(0).Trim & "/", lstrPatientFileFolder) = True) Then
 
                         If ibll.SaveQueryLog(Request.QueryString("SlNo"), "R", op_Status.Value, txtQuery.Value, hdn_doctor.Value, hdn_patientno.Value, qryAskTo.Value, Me.ViewState("items"), hdn_pattype.Value, IIf(hdn_pattype.Value = "IP", hdnIPNo.Value, hdn_vsc_slno.Value), "Proc", Me.ViewState("items_app")) = False Then
                             RunScript("ShowError('Error','Failed to save query log.');")
@@ -317,7 +308,7 @@ Partial Class NS_DischargeRequest
                             RunScript("ShowError('Warning','Uploaded file type is not allowed');")
                             Exit Sub
                         End If
-                        If (FileUpload(hidFolderName.Value, Me.ViewState("filename"), lstrfilepath, lstrPatience_Folder, lstrClientName & splitsource(0).Trim & "/", lstrClientName) = True) Then
+                        If (FileUpload(hidFolderName.Value, Me.ViewState("filename"), lstrfilepath, lstrPatient_Folder, lstrPatientFileFolder & splitsource(0).Trim & "/", lstrPatientFileFolder) = True) Then
 
 
                             RunScript("ShowError('Warning','File uploaded.');")
