@@ -86,7 +86,6 @@ Partial Public Class NS_DischargeRequest
             Return True
 
         Catch ex As Net.WebException
-            Dim ftpresponse As Net.FtpWebResponse = ex.Response
             Dim clsComFuns As New GenFunction
             clsComFuns.AddToLogFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + "", ex, "", "")
             Throw
@@ -112,13 +111,11 @@ Partial Public Class NS_DischargeRequest
         Dim strHtml As String
         Dim dtResponse As DataTable = New DataTable()
         Dim VisitID, ptno, docCode As String
-        Dim cls As New GenFunction
-        Dim hosDto As New HospitalSettingsDto
         Try
             VisitID = String.Empty
             ptno = String.Empty
             docCode = String.Empty
-            Dim i As Integer = "1"
+            Dim i As Integer = 1
             VisitID = paramData("visitNo").Trim
             ptno = paramData("ptno").Trim
             docCode = paramData("doCode").Trim

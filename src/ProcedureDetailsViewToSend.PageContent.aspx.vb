@@ -164,9 +164,8 @@ Partial Class NS_DischargeRequest
             Else
                 flnm = ""
             End If
-            Dim ObjInsuranceBLL1 = New Cylaza.Mediware.CAS.Domain.InsuranceBLL()
             Dim dt_weblink As New DataTable
-            dt_weblink = ObjInsuranceBLL1.Getweblink()
+            dt_weblink = ObjInsuranceBLL.Getweblink()
             If IsDBNull(dt_weblink.Rows(0)(0)) Then
                 Throw New Exception("Field HOC_WEB_IMAGEPATH in hospital table is empty")
             End If
@@ -182,7 +181,7 @@ Partial Class NS_DischargeRequest
             Dt_dfilelist.Columns.Add("IQC_SLNO")
             Dt_dfilelist.Columns.Add("pdnslno")
 
-            Dt_dfile = ObjInsuranceBLL1.GetInsuranceClaimfiles(hdnSlno.Value, dtInsuDetls.Rows(0)("PT_NO"), flnm, ipop) 'Changes for outpat or inpat
+            Dt_dfile = ObjInsuranceBLL.GetInsuranceClaimfiles(hdnSlno.Value, dtInsuDetls.Rows(0)("PT_NO"), flnm, ipop) 'Changes for outpat or inpat
 
             Dim rows_cf, rows_pa As DataRow
             Dim rwidx As Integer
@@ -203,7 +202,7 @@ Partial Class NS_DischargeRequest
 
 
                 For count_cc = 0 To Dt_dfile.Rows.Count - 1 Step 1
-                    sno_cf = Val(count_cc) + 1
+                    sno_cf = count_cc + 1
                     rows_cf = Dt_dfilelist.NewRow
                     rows_cf.Item("SlNo") = sno_cf
 
@@ -214,12 +213,9 @@ Partial Class NS_DischargeRequest
                     rows_cf.EndEdit()
                     Dt_dfilelist.Rows.Add(rows_cf)
                 Next
-                Dim lENGTH, linx As Integer
-                linx = dtInsuDetls.Rows(0)("sfilepath").ToString.LastIndexOf("/") + 1
-                lENGTH = dtInsuDetls.Rows(0)("sfilepath").ToString.Length - (dtInsuDetls.Rows(0)("sfilepath").ToString.LastIndexOf("/") + 1)
-                Dim wr_crc_a As String = dtInsuDetls.Rows(0)("sfilepath").ToString()
-                ViewState("Weburlreplcd") = wr_crc_a
-                _a_claim.InnerText = wr_crc_a
+                Dim claimFileName As String = dtInsuDetls.Rows(0)("sfilepath").ToString()
+                ViewState("Weburlreplcd") = claimFileName
+                _a_claim.InnerText = claimFileName
                 ImgClaim.Visible = True
                 hdnCheckFileUploaded1.Value = "3"
                 Me.RunScript("$('#ImgClaim').show();", False)
@@ -263,7 +259,7 @@ Partial Class NS_DischargeRequest
                 If dtApprFiles.Rows.Count > 0 Then
                     For rwIndex = 0 To dtApprFiles.Rows.Count - 1
                         Dim rows As DataRow
-                        sno = Val(rwIndex) + 1
+                        sno = rwIndex + 1
                         rows = Dt_filelist.NewRow
                         rows.Item("SlNo") = sno
                         rows.Item("apprfile") = dtApprFiles.Rows(rwIndex)("apprfilepath").ToString()
@@ -282,9 +278,6 @@ Partial Class NS_DischargeRequest
                     ImageFile.Visible = False
                 End If
             Else
-                Dim ursn As Object
-                ursn = ViewState("Weburl")
-
                 If ViewState("Weburl") <> Nothing Or ViewState("Weburl") <> "" Then
                     ImageFile.Visible = True
                     ImageFile.Style("display") = "normal"
@@ -301,7 +294,7 @@ Partial Class NS_DischargeRequest
                     rwIndex = grdfilelist.Rows.Count - 1
                     Dim rows As DataRow
                     rows = Dt_filelist.NewRow
-                    rows.Item("SlNo") = Val(rwIndex) + 1
+                    rows.Item("SlNo") = rwIndex + 1
                     rows.Item("apprfile") = CType(grdfilelist.Rows(rwIndex).FindControl("txtfilename"), HtmlControls.HtmlInputText).Value
                     rows.Item("apprfilepath") = CType(grdfilelist.Rows(rwIndex).FindControl("hidfilepath"), HtmlControls.HtmlInputHidden).Value
                     rows.Item("IQC_SLNO") = CType(grdfilelist.Rows(rwIndex).FindControl("hidIqcSlno"), HtmlControls.HtmlInputHidden).Value
@@ -319,7 +312,7 @@ Partial Class NS_DischargeRequest
                 If ViewState("Weburlreplcd") <> Nothing Or ViewState("Weburlreplcd") <> "" Then
                     rwIndex = gridclaimfile_list.Rows.Count - 1
                     rows_cf = Dt_dfilelist.NewRow
-                    rows_cf.Item("SlNo") = Val(rwIndex) + 1
+                    rows_cf.Item("SlNo") = rwIndex + 1
                     rows_cf.Item("sfpath") = CType(gridclaimfile_list.Rows(rwIndex).FindControl("txt_cl_filename"), HtmlControls.HtmlInputText).Value
                     rows_cf.Item("sfilepath") = CType(gridclaimfile_list.Rows(rwIndex).FindControl("hid_cl_filepath"), HtmlControls.HtmlInputHidden).Value
                     rows_cf.Item("IQC_SLNO") = CType(gridclaimfile_list.Rows(rwIndex).FindControl("hidIqcSlno_cl"), HtmlControls.HtmlInputHidden).Value

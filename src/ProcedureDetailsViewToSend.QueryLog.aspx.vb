@@ -17,9 +17,8 @@ Partial Class NS_DischargeRequest
         Dim objInsurance As New Cylaza.Mediware.CAS.Domain.InsuranceBLL
         Dim weblink As String
 
-        Dim ObjInsur As New InsuranceBLL
         Dim webpath, FolderName As String
-        Dim DT As DataTable = ObjInsur.Getweblink()
+        Dim DT As DataTable = objInsurance.Getweblink()
         Dim strQryList As String
         ' Only the first row of Getweblink is read. A DBNull there stops the page with an
         ' exception before any log is built.
@@ -255,7 +254,7 @@ Partial Class NS_DischargeRequest
             ' The legend is added to both the filled and the empty log, fixed near the bottom of
             ' the view.
             strQryList = strQryList + "<div style='position:fixed;bottom:120px;font-size: 11px; '> <table class='mdl_rigt_cntnt_table' style='width:100%;height:auto;colour:black; border:none;padding:0px;'><tr><td  align='left'><img class='UserType' title='External Query' style='width: 15px;' src='../img/Priority03.png' tooltip='External Query'><span class='UserTypeText' >Ext. Query</span><span class='UserType' title='Insurance' style='background:yellow;color:black; !important'>I</span><span class='UserTypeText' >Insurance</span><span class='UserType' title='Doctor' style='background:red !important'>D</span><span class='UserTypeText' >Doctor</span><span class='UserType' title='Nurse' style='background:green !important'>N</span><span class='UserTypeText' >Nurse</span></td></tr></table> </div>"
-            divDetails.InnerHtml = strQryList.ToString()
+            divDetails.InnerHtml = strQryList
 
 
         Catch ex As Exception

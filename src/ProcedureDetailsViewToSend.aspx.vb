@@ -13,9 +13,7 @@ Partial Class NS_DischargeRequest : Inherits System.Web.UI.Page
 
     Protected WithEvents lblFileNames2 As System.Web.UI.WebControls.Label
 
-    'v.2 Start
     Protected WithEvents btngrdreload As System.Web.UI.HtmlControls.HtmlInputButton
-    'v.2 End
 
     'Discharge reason
     Protected WithEvents btngrdreload_rmapp As System.Web.UI.HtmlControls.HtmlInputButton
@@ -86,7 +84,7 @@ Partial Class NS_DischargeRequest : Inherits System.Web.UI.Page
             ' becomes "pdf, jpg, png"). Entries are not trimmed, so "pdf, jpg" ends up with a
             ' double space.
             Dim myarr() As String = ofiles.Split(","c)
-            Dim ftypes As String = String.Join(", ", myarr.ToArray)
+            Dim ftypes As String = String.Join(", ", myarr)
             lbltypeNames.Text = ftypes
             lblFileNames2.Text = ftypes
 
