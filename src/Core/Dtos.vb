@@ -51,13 +51,4 @@ Namespace Cylaza.Mediware.CAS.Core
 
     Public Class CeedDto
     End Class
-
-    Public Class InsuranceDto
-    End Class
-
-    Public Class InsurancePreRequestMasterDto
-    End Class
-
-    Public Class EclaimResubmissionDto
-    End Class
 End Namespace
