@@ -90,7 +90,7 @@ Partial Class NS_DischargeRequest
             objGenFun.AddToLogFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl, ex, "", "")
             Return False
         End Try
-        Return divId.ToString()
+        Return divId
     End Function
 
     Private Sub LoadPageContent()  '' Inpat, outpat

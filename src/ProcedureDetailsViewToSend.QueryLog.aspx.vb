@@ -146,11 +146,7 @@ Partial Class NS_DischargeRequest
                         ' returns. A null IQC_QUERYASKTO leaves qryAskTo with the value it already
                         ' had.
                         If n = dt1.Rows.Count - 1 Then
-                            If IsDBNull(dt1.Rows(n)("QUERY")) Then
-                                txtQuery.Value = IIf(IsDBNull(dt1.Rows(n).Item("QUERY")), "", dt1.Rows(n).Item("QUERY"))
-                            Else
-                                txtQuery.Value = IIf(IsDBNull(dt1.Rows(n).Item("QUERY")), "", dt1.Rows(n).Item("QUERY"))
-                            End If
+                            txtQuery.Value = IIf(IsDBNull(dt1.Rows(n).Item("QUERY")), "", dt1.Rows(n).Item("QUERY"))
                             If Not IsDBNull(dt1.Rows(n).Item("IQC_QUERYASKTO")) Then
                                 qryAskTo.Value = IIf(IsDBNull(dt1.Rows(n).Item("IQC_QUERYASKTO")), "", dt1.Rows(n).Item("IQC_QUERYASKTO"))
                             End If
@@ -234,11 +230,7 @@ Partial Class NS_DischargeRequest
                             strQryList = strQryList + "</tr>"
                         End If
                         If n = dt1.Rows.Count - 1 Then
-                            If IsDBNull(dt1.Rows(n)("QUERY")) Then
-                                txtQuery.Value = IIf(IsDBNull(dt1.Rows(n).Item("QUERY")), "", dt1.Rows(n).Item("QUERY"))
-                            Else
-                                txtQuery.Value = IIf(IsDBNull(dt1.Rows(n).Item("QUERY")), "", dt1.Rows(n).Item("QUERY"))
-                            End If
+                            txtQuery.Value = IIf(IsDBNull(dt1.Rows(n).Item("QUERY")), "", dt1.Rows(n).Item("QUERY"))
                             If Not IsDBNull(dt1.Rows(n).Item("IQC_QUERYASKTO")) Then
                                 qryAskTo.Value = IIf(IsDBNull(dt1.Rows(n).Item("IQC_QUERYASKTO")), "", dt1.Rows(n).Item("IQC_QUERYASKTO"))
                             End If
